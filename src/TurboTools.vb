@@ -282,7 +282,7 @@ Public Class TurboTools
             Array.Copy(tempKey, 0, DESKey, 0, 16)
             Array.Copy(tempKey, 0, DESKey, 15, 16)
             AES.Key = DESKey
-            AES.Mode = Security.Cryptography.CipherMode.ECB
+            AES.Mode = CipherMode.ECB
             Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
             Dim Buffer As Byte() = System.Text.ASCIIEncoding.UTF8.GetBytes(input)
             hash = System.Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
@@ -304,7 +304,7 @@ Public Class TurboTools
             Array.Copy(tempKey, 0, DESKey, 0, 16)
             Array.Copy(tempKey, 0, DESKey, 15, 16)
             AES.Key = DESKey
-            AES.Mode = Security.Cryptography.CipherMode.ECB
+            AES.Mode = CipherMode.ECB
             Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateDecryptor
             Dim Buffer As Byte() = System.Convert.FromBase64String(input)
             hash = System.Text.ASCIIEncoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))

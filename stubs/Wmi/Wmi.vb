@@ -57,9 +57,9 @@ Namespace Global.System.Management
             Dim info As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             For Each line As String In File.ReadAllLines("/proc/cpuinfo")
                 Dim colon As Integer = line.IndexOf(":"c)
-                If colon > 0 AndAlso Not info.ContainsKey(line.Substring(0, colon).Trim()) Then
-                    info(line.Substring(0, colon).Trim()) = line.Substring(colon + 1).Trim()
-                End If
+                If colon < 0 Then Continue For
+                Dim key As String = line.Substring(0, colon).Trim()
+                If Not info.ContainsKey(key) Then info(key) = line.Substring(colon + 1).Trim()
             Next
             If info.ContainsKey("flags") Then
                 Dim flags As String() = info("flags").Split(" "c)

@@ -67,7 +67,7 @@ Public Class TurboTools
             Next
             xmlDoc.Save(xmlFile)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

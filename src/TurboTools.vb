@@ -255,19 +255,19 @@ Public Class TurboTools
             myHttpWebRequest.Timeout = 20000
             myHttpWebRequest.ReadWriteTimeout = 20000
             myHttpWebRequest.ContentLength = submitdata.Length
-            Dim requestStream As Stream = myHttpWebRequest.GetRequestStream
-            requestStream.Write(submitdata, 0, submitdata.Length)
-            requestStream.Close()
+            Using requestStream As Stream = myHttpWebRequest.GetRequestStream
+                requestStream.Write(submitdata, 0, submitdata.Length)
+            End Using
 
-            Dim myHttpWebResponse As WebResponse = myHttpWebRequest.GetResponse
-            Dim responseStream As Stream = myHttpWebResponse.GetResponseStream
-            Dim myStreamReader As StreamReader = New StreamReader(responseStream)
-            str = myStreamReader.ReadToEnd
-            myStreamReader.Close()
-            myHttpWebResponse.Close()
+            Using myHttpWebResponse As WebResponse = myHttpWebRequest.GetResponse
+                Dim responseStream As Stream = myHttpWebResponse.GetResponseStream
+                Dim myStreamReader As StreamReader = New StreamReader(responseStream)
+                str = myStreamReader.ReadToEnd
+                myStreamReader.Close()
+            End Using
             Return str
         Catch ex As Exception
-            Return str
+            Return ex.Message
         End Try
     End Function
 

@@ -55,20 +55,16 @@ Public Class TurboTools
     End Function
 
     Shared Sub XmlChangeValue(xmlFile As String, XMLPath_NewValue As XMLPathValue())
-        Try
-            Dim xmlDoc As New XmlDocument
-            xmlDoc.XmlResolver = Nothing
-            xmlDoc.Load(xmlFile)
-            For Each xmlpathInst As XMLPathValue In XMLPath_NewValue
-                Dim n As XmlNode = xmlDoc.SelectSingleNode(xmlpathInst.XMLPath)
-                If Not n Is Nothing Then
-                    n.InnerText = xmlpathInst.Value
-                End If
-            Next
-            xmlDoc.Save(xmlFile)
-        Catch ex As Exception
-            Throw
-        End Try
+        Dim xmlDoc As New XmlDocument
+        xmlDoc.XmlResolver = Nothing
+        xmlDoc.Load(xmlFile)
+        For Each xmlpathInst As XMLPathValue In XMLPath_NewValue
+            Dim n As XmlNode = xmlDoc.SelectSingleNode(xmlpathInst.XMLPath)
+            If Not n Is Nothing Then
+                n.InnerText = xmlpathInst.Value
+            End If
+        Next
+        xmlDoc.Save(xmlFile)
     End Sub
 
     Shared Function GetSource(URL As String) As String

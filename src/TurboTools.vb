@@ -270,19 +270,17 @@ Public Class TurboTools
     Public Shared Function AES_Encrypt(ByVal input As String, ByVal pass As String) As String
         Dim AES As New RijndaelManaged
         Dim Output As String
-        Dim Hash_AES As New MD5CryptoServiceProvider
-        Dim hash As String = ""
+        Dim md5 As New MD5CryptoServiceProvider
         Try
-            Dim DESKey As Byte() = New Byte(31) {}
-            Dim tempKey As Byte() = Hash_AES.ComputeHash(ASCIIEncoding.UTF8.GetBytes(pass))
-            Array.Copy(tempKey, 0, DESKey, 0, 16)
-            Array.Copy(tempKey, 0, DESKey, 15, 16)
-            AES.Key = DESKey
+            Dim key As Byte() = New Byte(31) {}
+            Dim tempKey As Byte() = md5.ComputeHash(Encoding.UTF8.GetBytes(pass))
+            Array.Copy(tempKey, 0, key, 0, 16)
+            Array.Copy(tempKey, 0, key, 15, 16)
+            AES.Key = key
             AES.Mode = CipherMode.ECB
-            Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
-            Dim Buffer As Byte() = System.Text.ASCIIEncoding.UTF8.GetBytes(input)
-            hash = System.Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
-            Output = hash
+            Dim encryptor As ICryptoTransform = AES.CreateEncryptor
+            Dim Buffer As Byte() = Encoding.UTF8.GetBytes(input)
+            Output = Convert.ToBase64String(encryptor.TransformFinalBlock(Buffer, 0, Buffer.Length))
         Catch Ex As Exception
             Output = Ex.Message
         End Try
@@ -292,19 +290,17 @@ Public Class TurboTools
     Public Shared Function AES_Decrypt(ByVal input As String, ByVal pass As String) As String
         Dim AES As New RijndaelManaged
         Dim Output As String
-        Dim Hash_AES As New MD5CryptoServiceProvider
-        Dim hash As String = ""
+        Dim md5 As New MD5CryptoServiceProvider
         Try
-            Dim DESKey As Byte() = New Byte(31) {}
-            Dim tempKey As Byte() = Hash_AES.ComputeHash(ASCIIEncoding.UTF8.GetBytes(pass))
-            Array.Copy(tempKey, 0, DESKey, 0, 16)
-            Array.Copy(tempKey, 0, DESKey, 15, 16)
-            AES.Key = DESKey
+            Dim key As Byte() = New Byte(31) {}
+            Dim tempKey As Byte() = md5.ComputeHash(Encoding.UTF8.GetBytes(pass))
+            Array.Copy(tempKey, 0, key, 0, 16)
+            Array.Copy(tempKey, 0, key, 15, 16)
+            AES.Key = key
             AES.Mode = CipherMode.ECB
-            Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateDecryptor
+            Dim decryptor As ICryptoTransform = AES.CreateDecryptor
             Dim Buffer As Byte() = System.Convert.FromBase64String(input)
-            hash = System.Text.ASCIIEncoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
-            Output = hash
+            Output = Encoding.UTF8.GetString(decryptor.TransformFinalBlock(Buffer, 0, Buffer.Length))
         Catch Ex As Exception
             Output = Ex.Message
         End Try

@@ -200,30 +200,30 @@ Public Class TurboTools
             Dim resultstr As String = ""
             Try
                 webResp = CType(HTTPRequest.GetResponse(), HttpWebResponse)
-                Dim MyIEHeadersnoproxy As New Text.StringBuilder
+                Dim headers As New Text.StringBuilder
                 For i As Integer = 0 To webResp.Headers.Count - 1
                     Dim headerName As String = webResp.Headers.GetKey(i)
                     Dim headerValues = webResp.Headers.GetValues(i)
                     For Each headerIterator In headerValues
-                        MyIEHeadersnoproxy.AppendLine(headerName & ": " & headerIterator)
+                        headers.AppendLine(headerName & ": " & headerIterator)
                     Next
                 Next
                 Using stream As Stream = webResp.GetResponseStream
-                    Dim reperta As New StreamReader(stream, System.Text.Encoding.UTF8)
-                    resultstr = reperta.ReadToEnd
+                    Dim reader As New StreamReader(stream, System.Text.Encoding.UTF8)
+                    resultstr = reader.ReadToEnd
                 End Using
             Catch wex As WebException
                 Try
-                    Dim respStream2 As Stream = CType(wex.Response, HttpWebResponse).GetResponseStream
+                    Dim respStream2 As Stream = wex.Response.GetResponseStream
                     Using respStream2
                         Dim reader2 As New StreamReader(respStream2, System.Text.Encoding.UTF8)
                         resultstr = reader2.ReadToEnd()
                     End Using
-                Catch exx As Exception
-                    resultstr = exx.Message
+                Catch ex2 As Exception
+                    resultstr = ex2.Message
                 End Try
-            Catch exxx As Exception
-                resultstr = exxx.Message
+            Catch ex As Exception
+                resultstr = ex.Message
                 If Not webResp Is Nothing Then
                     Using readerr2 As New StreamReader(webResp.GetResponseStream)
                         resultstr = readerr2.ReadToEnd()
